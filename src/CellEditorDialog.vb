@@ -2,10 +2,7 @@ Imports GalvaVik
 Imports System.Windows.Forms
 Imports System.ComponentModel
 
-Friend Class CellEditorDialog
-End Class
-
-Public Class CellEditorDialog : Inherits Form
+Partial Public Class CellEditorDialog : Inherits Form
     ''' <summary>
     ''' Only a visible instance counts, because closing only hides the dialog and leaves it in
     ''' Application.OpenForms.

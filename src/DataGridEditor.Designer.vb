@@ -57,6 +57,7 @@ Partial Class DataGridEditor
         'SplitContainer1.Panel1
         '
         Me.SplitContainer1.Panel1.Controls.Add(Me.dataGridView)
+        Me.SplitContainer1.Panel2.Controls.Add(Me.tcEditorTabControl)
         Me.SplitContainer1.Size = New System.Drawing.Size(150, 150)
         Me.SplitContainer1.IsSplitterFixed = True
         Me.SplitContainer1.SplitterDistance = 100
@@ -111,6 +112,7 @@ Partial Class DataGridEditor
         '
         'tcEditorTabControl
         '
+        Me.tcEditorTabControl.Controls.Add(Me.tpgLayoutTagEditor)
         Me.tcEditorTabControl.Appearance = System.Windows.Forms.TabAppearance.Normal
         Me.tcEditorTabControl.AutoSize = True
         Me.tcEditorTabControl.Dock = System.Windows.Forms.DockStyle.Fill

@@ -9,7 +9,7 @@
 ' shared by the cell, row and table attribute editors.
 Imports GalvaVik.CSharpUtilities.MenuManagers
 Imports GalvaVik.CSharpUtilities.Utils
-Imports CommandType = GalvaVik.CSharpUtilities.Enums.CommandType
+Imports CommandType = GalvaVik.Designer.CustomDataGrid.CommandType
 
 Partial Public Class Grid
     Inherits DataGridView
@@ -427,7 +427,7 @@ nextRow:
         Me.Refresh()
     End Sub
     ''' <summary>
-    ''' For each selected cell holding a tab container, sends DeleteTabContainer with the cell's
+    ''' For each selected cell holding a tab container, sends RemoveTabContainer with the cell's
     ''' text. When the handler returns a value, it becomes the cell's new content; a Nothing
     ''' ReturnObj leaves the cell unchanged.
     ''' </summary>
@@ -438,7 +438,7 @@ nextRow:
         Dim cmd As DataGridCommand
         For Each cell In cells
             If cell.HasTabContainer() Then
-                cmd = New DataGridCommand(CommandType.DeleteTabContainer, New Object() {cell.StringValue})
+                cmd = New DataGridCommand(CommandType.RemoveTabContainer, New Object() {cell.StringValue})
                 RaiseEvent SendCommand(cmd)
                 If Not cmd.ReturnObj Is Nothing Then
                     cell.Value = cmd.ReturnObj.ToString
@@ -450,7 +450,7 @@ nextRow:
         RaiseCurrentTagChangedIfNecessary(False)
     End Sub
     ''' <summary>
-    ''' Same as tab container removal, keyed on HasAccordion and sending DeleteAccordion.
+    ''' Same as tab container removal, keyed on HasAccordion and sending RemoveAccordion.
     ''' </summary>
     Public Sub removeAccordMI_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         'Need to create commands for Undo to work. The Command Manager is accessible only thru the MainWindow. So send the commands out
@@ -459,7 +459,7 @@ nextRow:
         Dim cmd As DataGridCommand
         For Each cell In cells
             If cell.HasAccordion() Then
-                cmd = New DataGridCommand(CommandType.DeleteAccordion, New Object() {cell.StringValue})
+                cmd = New DataGridCommand(CommandType.RemoveAccordion, New Object() {cell.StringValue})
                 RaiseEvent SendCommand(cmd)
                 If Not cmd.ReturnObj Is Nothing Then
                     cell.Value = cmd.ReturnObj.ToString
@@ -485,7 +485,7 @@ nextRow:
         Dim onlyOneCellSelected As Boolean = If(IsOnlyOneCellSelected AndAlso (CType(cells(0), GridCell).StringValue.Trim = ""), True, False)
         If onlyOneCellSelected Then
             Dim cell As GridCell = CType(cells(0), GridCell)
-            Dim cmd As New DataGridCommand(CommandType.InsertTabContainer, New Object() {"", GetCellSection(cell)})
+            Dim cmd As New DataGridCommand(CommandType.ApplyTabContainer, New Object() {"", GetCellSection(cell)})
             RaiseEvent SendCommand(cmd)
             If Not cmd.ReturnObj Is Nothing Then
                 cell.Value = cmd.ReturnObj.ToString
@@ -494,7 +494,7 @@ nextRow:
             Dim cell As GridCell
             For Each cell In cells
                 If cell.SpannedBy Is cell AndAlso cell.StringValue.Trim <> "" Then
-                    Dim cmd As New DataGridCommand(CommandType.InsertTabContainer, New Object() {cell.StringValue, GetCellSection(cell)})
+                    Dim cmd As New DataGridCommand(CommandType.ApplyTabContainer, New Object() {cell.StringValue, GetCellSection(cell)})
                     RaiseEvent SendCommand(cmd)
                     If Not cmd.ReturnObj Is Nothing Then
                         cell.Value = cmd.ReturnObj.ToString
@@ -508,7 +508,7 @@ nextRow:
         RaiseCurrentTagChangedIfNecessary(False)
     End Sub
     ''' <summary>
-    ''' Same two modes as the tab container insert, sending InsertAccordion instead.
+    ''' Same two modes as the tab container insert, sending ApplyAccordion instead.
     ''' </summary>
     Public Sub insertAccordMI_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         'Need to create commands for Undo to work. The Command Manager is accessible only thru the MainWindow. So send the commands out
@@ -517,7 +517,7 @@ nextRow:
         Dim onlyOneCellSelected As Boolean = If(IsOnlyOneCellSelected AndAlso CType(cells(0), GridCell).StringValue.Trim = "", True, False)
         If onlyOneCellSelected Then
             Dim cell As GridCell = CType(cells(0), GridCell)
-            Dim cmd As New DataGridCommand(CommandType.InsertAccordion, New Object() {"", GetCellSection(cell)})
+            Dim cmd As New DataGridCommand(CommandType.ApplyAccordion, New Object() {"", GetCellSection(cell)})
             RaiseEvent SendCommand(cmd)
             If Not cmd.ReturnObj Is Nothing Then
                 cell.Value = cmd.ReturnObj.ToString
@@ -526,7 +526,7 @@ nextRow:
             Dim cell As GridCell
             For Each cell In cells
                 If cell.SpannedBy Is cell AndAlso cell.StringValue.Trim <> "" Then
-                    Dim cmd As New DataGridCommand(CommandType.InsertAccordion, New Object() {cell.StringValue, GetCellSection(cell)})
+                    Dim cmd As New DataGridCommand(CommandType.ApplyAccordion, New Object() {cell.StringValue, GetCellSection(cell)})
                     RaiseEvent SendCommand(cmd)
                     If Not cmd.ReturnObj Is Nothing Then
                         cell.Value = cmd.ReturnObj.ToString
@@ -574,7 +574,7 @@ nextRow:
     ''' Sends the given command with a one-element argument array holding True; what is shown or
     ''' expanded is up to the SendCommand handler.
     ''' </summary>
-    Private Sub ShowHideToolBox(ByVal cmdType As GalvaVik.CSharpUtilities.Enums.CommandType)
+    Private Sub ShowHideToolBox(ByVal cmdType As CommandType)
         Dim tagParser As Parser.Tag = GetTagForContextMenu()
         Dim cmd As DataGridCommand = New DataGridCommand(cmdType, New Object() {True})
         RaiseEvent SendCommand(cmd)
@@ -643,7 +643,7 @@ nextRow:
         ShowHideToolBox(CommandType.ExpandCodeTab)
     End Sub
     ''' <summary>
-    ''' Sends RenameTag with the context-menu tag and the optional new name, which is Nothing when
+    ''' Sends Rename with the context-menu tag and the optional new name, which is Nothing when
     ''' omitted. Convert.ToBoolean turns the returned object into the result, and a Nothing
     ''' ReturnObj gives False. On True the top-left selected cell's text is replaced by the tag
     ''' parser's text, the layout is broadcast and the grid refreshed. On False the grid is left
@@ -651,7 +651,7 @@ nextRow:
     ''' </summary>
     Public Function RenameSelectedTag(Optional ByVal newname As String = Nothing) As Boolean
         Dim selectedTag As Parser.Tag = GetTagForContextMenu()
-        Dim cmd As DataGridCommand = New DataGridCommand(CommandType.RenameTag, New Object() {selectedTag, newname})
+        Dim cmd As DataGridCommand = New DataGridCommand(CommandType.Rename, New Object() {selectedTag, newname})
         RaiseEvent SendCommand(cmd)
         Dim status As Boolean = System.Convert.ToBoolean(cmd.ReturnObj)
         If status Then

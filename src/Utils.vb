@@ -54,6 +54,9 @@ Public Enum CommandType
     ExpandDataSourcesTab
     ExpandCellEditorTab
     ExpandCodeTab
+    CreateIdAndCssRules
+    ResetTabs
+    PaintCellHitCheck
 End Enum
 ''' <summary>
 ''' Values 0 to 7 match the CSS vertical-align keywords mapped below. Unknown means the value is
