@@ -22,6 +22,15 @@ Public Class RowType
     Public Section As RowSectionType
     Public Attributes As AttributeType()
     Public Cell As ColumnControl()
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal section As RowSectionType, ByVal attributes As AttributeType(), ByVal cell As ColumnControl())
+        Me.Section = section
+        Me.Attributes = attributes
+        Me.Cell = cell
+    End Sub
 End Class
 
 ''' <summary>
