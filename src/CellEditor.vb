@@ -17,22 +17,39 @@ Public Class CellEditor
     ''' <summary>
     ''' Hidden; clicked on each change so that a dialog holding the editor hears of it.
     ''' </summary>
-    Public DummyButton As New Button
+    Public DummyButton As New SignalButton
     Private WithEvents _editor As New SyntaxEditor
     Private _grid As Grid
     Private _owner As DataGridEditor
     Private _cell As GridCell
     Private _loading As Boolean
+    Private _dialog As CellEditorDialog
+
+    ''' <summary>
+    ''' PerformClick does nothing on a hidden button, so this one raises Click itself.
+    ''' </summary>
+    Public Class SignalButton
+        Inherits Button
+
+        Friend Sub Signal()
+            OnClick(EventArgs.Empty)
+        End Sub
+    End Class
 
     Public Sub New(ByVal grid As Grid, ByVal editor As DataGridEditor)
         _grid = grid
         _owner = editor
-        btnExpandCollapse.Dock = DockStyle.Top
-        btnExpandCollapse.Height = 20
+        Dim toolbar As New Panel
+        toolbar.Dock = DockStyle.Top
+        toolbar.Height = 22
+        btnExpandCollapse.Dock = DockStyle.Right
+        btnExpandCollapse.Width = 24
+        btnExpandCollapse.TabStop = False
+        toolbar.Controls.Add(btnExpandCollapse)
         DummyButton.Visible = False
         _editor.Dock = DockStyle.Fill
         Controls.Add(_editor)
-        Controls.Add(btnExpandCollapse)
+        Controls.Add(toolbar)
         Controls.Add(DummyButton)
         SetCell(Nothing)
     End Sub
@@ -56,32 +73,79 @@ Public Class CellEditor
         _editor.Text = If(_cell Is Nothing, "", _cell.StringValue)
         _loading = False
         _editor.Enabled = _cell IsNot Nothing
+        DummyButton.Signal()
     End Sub
 
     Public Function HasChanges() As Boolean
         Return _cell IsNot Nothing AndAlso _cell.DataGridView IsNot Nothing AndAlso _editor.Text <> _cell.StringValue
     End Function
 
+    ''' <summary>
+    ''' GenTagChangingOnQuickEditor is raised before the cell changes, and only when the markup of
+    ''' its GEN tags differs.
+    ''' </summary>
     Public Sub CommitChanges()
         If Not HasChanges() Then Exit Sub
         Dim oldValue As String = _cell.StringValue
-        RaiseEvent GenTagChangingOnQuickEditor(New ChangeOnQEEventArgs(_cell, oldValue, _editor.Text))
-        _cell.Value = _editor.Text
+        Dim newValue As String = _editor.Text
+        If GenTagsMarkup(oldValue) <> GenTagsMarkup(newValue) Then
+            RaiseEvent GenTagChangingOnQuickEditor(New ChangeOnQEEventArgs(_cell, oldValue, newValue))
+        End If
+        _cell.Value = newValue
         _grid.Refresh()
         RaiseEvent LayoutChanged(New LayoutChangedArgs(_grid.GetDataLayout(False, False, False), _grid.CurrentCell, _grid.FirstDisplayedCell))
+        RaiseEvent RequireUndoRedoButtonChange()
+        DummyButton.Signal()
     End Sub
+
+    Private Shared Function GenTagsMarkup(ByVal html As String) As String
+        Dim aspxParser As New Parser.ASPXParser
+        aspxParser.Parse(html)
+        Dim sb As New System.Text.StringBuilder
+        For Each gen As Parser.Tag In aspxParser.GenAndAspInAllDomLevel
+            If gen.Name.StartsWith("gen:", StringComparison.OrdinalIgnoreCase) Then
+                sb.Append(gen.GetFullTagValueWithChild()).Append(vbLf)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
 
     Public Sub RevertChanges()
         SetCell(_cell)
     End Sub
 
+    ''' <summary>
+    ''' Maximizing only means something in the editor tab, so the button is hidden in the dialog.
+    ''' </summary>
     Public Sub UpdateToolbarState()
-        btnExpandCollapse.Enabled = Not CellEditorDialog.IsOpened()
+        btnExpandCollapse.Visible = Not TypeOf FindForm() Is CellEditorDialog
+    End Sub
+
+    ''' <summary>
+    ''' When the cell editor dialog takes this control, it comes back to the editor tab once the
+    ''' dialog hides.
+    ''' </summary>
+    Protected Overrides Sub OnParentChanged(ByVal e As EventArgs)
+        MyBase.OnParentChanged(e)
+        Dim dlg As CellEditorDialog = TryCast(FindForm(), CellEditorDialog)
+        If dlg IsNot Nothing AndAlso dlg IsNot _dialog Then
+            _dialog = dlg
+            AddHandler dlg.VisibleChanged, AddressOf Dialog_VisibleChanged
+        End If
+        UpdateToolbarState()
+    End Sub
+
+    Private Sub Dialog_VisibleChanged(ByVal sender As Object, ByVal e As EventArgs)
+        Dim dlg As Form = sender
+        If dlg.Visible OrElse Not dlg.Contains(Me) Then Exit Sub
+        If _owner.tpgLayoutTagEditor IsNot Nothing Then
+            _owner.tpgLayoutTagEditor.Controls.Add(Me)
+        End If
     End Sub
 
     Private Sub _editor_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _editor.TextChanged
         If _loading Then Exit Sub
-        DummyButton.PerformClick()
+        DummyButton.Signal()
         RaiseEvent TextChanged(Me, e)
     End Sub
 
