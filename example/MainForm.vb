@@ -43,7 +43,7 @@ Public Class MainForm : Inherits Form
 
     ''' <summary>Answers the commands a designer answers; the rest are only printed.</summary>
     Private Sub Editor_SendCommand(ByVal command As DataGridCommand)
-        Console.WriteLine("SendCommand: " & command.Type.ToString())
+        If command.Type <> CommandType.PaintCellHitCheck Then Console.WriteLine("SendCommand: " & command.Type.ToString())
         Select Case command.Type
             Case CommandType.IsProforma, CommandType.IsMasterPage, CommandType.CanPaste
                 command.ReturnObj = False
