@@ -56,8 +56,15 @@ Public Class MainForm : Inherits Form
                 Editor.tcEditorTabControl.TabPages.Clear()
                 command.ReturnObj = pages
             Case CommandType.GetUniqueName
-                _nameCount += 1
-                command.ReturnObj = "Control" & _nameCount
+                command.ReturnObj = NewName("Control")
+            Case CommandType.ApplyTabContainer
+                command.ReturnObj = "<GEN:TABCONTAINER NAME=""" & NewName("Tabs") & """>" & command.Args(0) & "</GEN:TABCONTAINER>"
+            Case CommandType.ApplyAccordion
+                command.ReturnObj = "<asp:Accordion id=""" & NewName("Accordion") & """ runat=""server"">" & command.Args(0) & "</asp:Accordion>"
+            Case CommandType.RemoveTabContainer, CommandType.RemoveAccordion
+                command.ReturnObj = System.Text.RegularExpressions.Regex.Replace(command.Args(0).ToString(), "</?(GEN:TABCONTAINER|asp:Accordion)[^>]*>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Case CommandType.CreateBlankPanel
+                command.ReturnObj = "<asp:Panel id=""" & NewName("Panel") & """ runat=""server""></asp:Panel>"
             Case CommandType.CreateIdAndCssRules
                 command.ReturnObj = command.Args(0)
             Case CommandType.Rename
@@ -68,6 +75,11 @@ Public Class MainForm : Inherits Form
                 End If
         End Select
     End Sub
+
+    Private Function NewName(ByVal prefix As String) As String
+        _nameCount += 1
+        Return prefix & _nameCount
+    End Function
 
     ''' <summary>A control dropped from the toolbox: its prototype is added to the cell's markup.</summary>
     Private Sub Editor_NewControlDropping(ByVal e As DropEventArgs)

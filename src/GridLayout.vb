@@ -381,6 +381,29 @@ Partial Public Class Grid
 
 #Region " Selection "
 
+    ''' <summary>
+    ''' Setting the current cell leaves the selection as it is. Mono's DataGridView selects only the
+    ''' new current cell instead, so the selection is put back after it.
+    ''' </summary>
+    Public Shadows Property CurrentCell() As DataGridViewCell
+        Get
+            Return MyBase.CurrentCell
+        End Get
+        Set(ByVal value As DataGridViewCell)
+            Dim selected As New ArrayList
+            For Each row As GridRow In Rows
+                If row.Selected Then selected.Add(row)
+                selected.AddRange(row.Cells.Cast(Of GridCell).Where(Function(c) c.Selected).ToArray())
+            Next
+            selected.AddRange(Columns.Cast(Of GridColumn).Where(Function(c) c.Selected).ToArray())
+            MyBase.CurrentCell = value
+            ClearSelectionState()
+            For Each item As Object In selected
+                item.Selected = True
+            Next
+        End Set
+    End Property
+
     Public Sub ClearSelectionState()
         For Each row As GridRow In Rows
             row.Selected = False
