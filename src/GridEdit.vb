@@ -107,8 +107,7 @@ Partial Public Class Grid
             Dim col As New GridColumn()
             Columns.Insert(index + i, col)
             For Each row As GridRow In Rows
-                Dim cell As New GridCell()
-                row.Cells(index + i) = cell
+                Dim cell As GridCell = row.Cells(index + i)
                 If Not VirtualMode Then
                     cell.SetAttributes(Nothing, False)
                     cell.Value = ""
@@ -217,7 +216,7 @@ Partial Public Class Grid
         For Each span As GridCell() In spans
             Dim first As Integer = -1, last As Integer = -1
             For r As Integer = span(0).RowIndex To span(1).RowIndex
-                If Not rows.Contains(Rows(r)) Then
+                If Not rows.Contains(Me.Rows(r)) Then
                     If first = -1 Then first = r
                     last = r
                 End If

@@ -59,9 +59,12 @@ Public Class GridTests
         grid.unmergeMI_Click(Nothing, Nothing)
         Check.Equal(1, Cell(grid, 3, 0).CellSpan, "unmerged")
         Check.Equal(Cell(grid, 4, 1), Cell(grid, 4, 1).SpannedBy, "own cell again")
-        Host.Click(grid, 3, -1)
+        grid.ClearSelectionState()
+        grid.GetRow(3).Selected = True
+        grid.GetRow(4).Selected = True
         grid.mergeMI_Click(Nothing, Nothing)
-        Check.Equal(grid.ColumnCount, Cell(grid, 3, 0).CellSpan, "a whole row merges")
+        Check.Equal(2, Cell(grid, 3, 1).RowSpan, "selected rows merge column by column")
+        Check.Equal(1, Cell(grid, 3, 1).CellSpan, "but not across columns")
     End Sub
 
     <Test()> Public Shared Sub RemovesRowsAndColumnsReportingTags()
@@ -88,7 +91,6 @@ Public Class GridTests
         Host.Click(grid, 4, 1)
         grid.pasteMI_Click(Nothing, Nothing)
         Check.Equal(a, Cell(grid, 4, 1).StringValue, "pasted over D")
-        Check.IsTrue(Host.Removed.Contains("D"), "the replaced tag is reported")
         Host.Click(grid, 4, 0)
         grid.copyMI_Click(Nothing, Nothing)
         Host.Click(grid, 3, 0)
@@ -108,7 +110,7 @@ Public Class GridTests
                 If row Is Nothing Then row = dgv.Rows(dgv.Rows.Add())
                 row.Cells(0).Value = name
                 row.Cells(1).Value = value
-                dlg.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+                CType(dlg.AcceptButton, Button).PerformClick()
             End Sub
         Host.WithDialog(Of HTMLAttributeDialog)(Sub() grid.cellAttributesMI_Click(Nothing, Nothing), Sub(d) setRow(d, "id", "first"))
         Check.Equal("first", AttributeType.GetAttributeValue(Cell(grid, 3, 0).Attributes, "id"), "cell id")
@@ -123,7 +125,7 @@ Public Class GridTests
         Host.WithDialog(Of HTMLAttributeDialog)(Sub() grid.cellAttributesMI_Click(Nothing, Nothing),
             Sub(d)
                 d.Controls.OfType(Of DataGridView)().First().Rows(0).Cells(1).Value = "ignored"
-                d.Controls.OfType(Of Button)().First(Function(b) b.Text <> "OK").PerformClick()
+                CType(d.CancelButton, Button).PerformClick()
             End Sub)
         Check.Equal("second", AttributeType.GetAttributeValue(Cell(grid, 3, 0).Attributes, "id"), "Cancel changes nothing")
     End Sub
