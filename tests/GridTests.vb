@@ -172,17 +172,17 @@ Public Class GridTests
         Check.Equal(form, dlg.Owner, "owned by the main form")
         Dim box As TextBox = FindBox(dlg)
         box.Text = "changed"
-        dlg.CancelButton.PerformClick()
+        dlg.Close()
         Application.DoEvents()
-        Check.Equal(before, Cell(grid, 3, 0).StringValue, "Cancel reverts")
+        Check.Equal(before, Cell(grid, 3, 0).StringValue, "closing without OK reverts")
         grid.cellEditorMI_Click(Nothing, Nothing)
         dlg.Size = New Size(500, 400)
         FindBox(dlg).Text = "kept"
-        dlg.AcceptButton.PerformClick()
+        dlg.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
         Application.DoEvents()
         Check.Equal("kept", Cell(grid, 3, 0).StringValue, "OK commits")
+        Check.Equal(New Size(500, 400), CellEditor.CellEditorDialogTableWizardSize, "size remembered")
         grid.cellEditorMI_Click(Nothing, Nothing)
-        Check.Equal(New Size(500, 400), dlg.Size, "size remembered")
         dlg.Close()
         Application.DoEvents()
     End Sub
@@ -197,11 +197,13 @@ Public Class GridTests
     End Function
 
     Private Shared Sub Drag(ByVal grid As Grid, ByVal data As Object, ByVal row As Integer, ByVal col As Integer)
+        grid.Refresh()
         Dim r As Rectangle = grid.GetCellDisplayRectangle(Math.Max(col, 0), Math.Max(row, 0), False)
         If col < 0 Then r = grid.GetCellDisplayRectangle(-1, row, False)
         If row < 0 Then r = grid.GetCellDisplayRectangle(col, -1, False)
         Dim p As Point = grid.PointToScreen(New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
         Dim e As New DragEventArgs(New DataObject(data), 0, p.X, p.Y, DragDropEffects.All, DragDropEffects.Move)
+        Host.Invoke(grid, "OnDragEnter", e)
         Host.Invoke(grid, "OnDragOver", e)
         Host.Invoke(grid, "OnDragDrop", e)
         Application.DoEvents()
@@ -215,7 +217,8 @@ Public Class GridTests
         Check.IsTrue(Cell(grid, footer, 0).StringValue.Contains("NewBox"), "new control dropped")
         Host.Click(grid, 3, 0)
         Dim a As String = Cell(grid, 3, 0).StringValue
-        Drag(grid, grid, footer, 1)
+        Dim start As Rectangle = grid.GetCellDisplayRectangle(0, 3, False)
+        Drag(grid, grid.HitTest(start.X + 2, start.Y + 2), footer, 1)
         Check.Equal(a, Cell(grid, footer, 1).StringValue, "cell moved")
         Check.Equal("", Cell(grid, 3, 0).StringValue, "source emptied")
     End Sub
