@@ -106,6 +106,22 @@ Public Class PartsTests
         Check.Equal("<div class=x><GEN:FIELD NAME='F'/><br><!-- <asp:Label id=""Hidden""/> --></span></div>", parser.AllTagsInCurrentDomLevel(0).GetFullTagValueWithChild(), "children stay")
         parser.Remove(parser.AllTagsInCurrentDomLevel(0), True)
         Check.IsTrue(parser.Print(False).StartsWith("t <% =a %>"), "removed with children")
+        parser.Parse("")
+        Check.Equal(0, parser.Document.ChildTags.Count, "empty input")
+    End Sub
+
+    <Test()> Public Shared Sub AttributeDialogMergesSelectedCells()
+        Dim dlg As New HTMLAttributeDialog()
+        dlg.Reset()
+        dlg.LoadAttributes({New AttributeType("class", "a"), New AttributeType("colspan", "2"), New AttributeType("title", "t"), New AttributeType("lang", "x")}, True)
+        dlg.LoadAttributes({New AttributeType("class", "b"), New AttributeType("title", "t")}, True)
+        Dim rows As List(Of DataGridViewRow) = dlg.Controls.OfType(Of DataGridView)().First().Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
+        Dim shown As String = String.Join(" ", rows.Select(Function(r) r.Cells(0).Value & "=" & r.Cells(1).Value))
+        Check.Equal("class= title=t lang=", shown, "differing values blank, spans hidden")
+        rows.First(Function(r) CStr(r.Cells(0).Value) = "title").Cells(1).Value = "u"
+        dlg.Controls.OfType(Of DataGridView)().First().Rows.Remove(rows.First(Function(r) CStr(r.Cells(0).Value) = "lang"))
+        Dim result As AttributeType() = dlg.UpdateAttributes({New AttributeType("class", "a"), New AttributeType("colspan", "2"), New AttributeType("lang", "x")})
+        Check.Equal("class=a colspan=2 title=u", String.Join(" ", result.Select(Function(a) a.Name & "=" & a.Value)), "own values kept, edits applied, removed row dropped")
     End Sub
 
     <Test()> Public Shared Sub AttributeArrays()
