@@ -25,6 +25,17 @@ Namespace Global.GalvaVik.CSharpUtilities.MenuManagers
         End Sub
 
         ''' <summary>
+        ''' Cut, Copy and Paste between separators.
+        ''' </summary>
+        Friend Sub AddClipboardItems(ByVal menu As ContextMenuStrip, ByVal grid As Global.GalvaVik.Designer.CustomDataGrid.Grid)
+            AddSeparator(menu)
+            AddItem(menu, "Cut", AddressOf grid.cutMI_Click)
+            AddItem(menu, "Copy", AddressOf grid.copyMI_Click)
+            AddItem(menu, "Paste", AddressOf grid.pasteMI_Click)
+            AddSeparator(menu)
+        End Sub
+
+        ''' <summary>
         ''' The tool-pane items, shown on the menus whose target can hold content.
         ''' </summary>
         Friend Sub AddToolPaneItems(ByVal menu As ContextMenuStrip, ByVal grid As Global.GalvaVik.Designer.CustomDataGrid.Grid)
@@ -59,11 +70,7 @@ Namespace Global.GalvaVik.CSharpUtilities.MenuManagers
             AddSeparator(Me)
             AddItem(Me, "Remove Rows", AddressOf grid.removeRowMI_Click)
             AddItem(Me, "Remove Columns", AddressOf grid.removeColMI_Click)
-            AddSeparator(Me)
-            AddItem(Me, "Cut", AddressOf grid.cutMI_Click)
-            AddItem(Me, "Copy", AddressOf grid.copyMI_Click)
-            AddItem(Me, "Paste", AddressOf grid.pasteMI_Click)
-            AddSeparator(Me)
+            AddClipboardItems(Me, grid)
             AddItem(Me, "Insert Tab Container", AddressOf grid.insertTabContainerMI_Click)
             AddItem(Me, "Remove Tab Container", AddressOf grid.removeTabMI_Click)
             AddItem(Me, "Insert Accordion", AddressOf grid.insertAccordMI_Click)
@@ -104,11 +111,7 @@ Namespace Global.GalvaVik.CSharpUtilities.MenuManagers
             AddItem(Me, "Unmerge Columns", AddressOf grid.unmergeMI_Click)
             AddSeparator(Me)
             AddItem(Me, "Remove Columns", AddressOf grid.removeColMI_Click)
-            AddSeparator(Me)
-            AddItem(Me, "Cut", AddressOf grid.cutMI_Click)
-            AddItem(Me, "Copy", AddressOf grid.copyMI_Click)
-            AddItem(Me, "Paste", AddressOf grid.pasteMI_Click)
-            AddSeparator(Me)
+            AddClipboardItems(Me, grid)
             AddItem(Me, "Cell Attributes...", AddressOf grid.cellAttributesMI_Click)
             AddItem(Me, "Table Attributes...", AddressOf grid.tableAttributesMI_Click)
         End Sub
@@ -127,11 +130,7 @@ Namespace Global.GalvaVik.CSharpUtilities.MenuManagers
             AddItem(Me, "Unmerge Rows", AddressOf grid.unmergeMI_Click)
             AddSeparator(Me)
             AddItem(Me, "Remove Rows", AddressOf grid.removeRowMI_Click)
-            AddSeparator(Me)
-            AddItem(Me, "Cut", AddressOf grid.cutMI_Click)
-            AddItem(Me, "Copy", AddressOf grid.copyMI_Click)
-            AddItem(Me, "Paste", AddressOf grid.pasteMI_Click)
-            AddSeparator(Me)
+            AddClipboardItems(Me, grid)
             AddItem(Me, "Row Attributes...", AddressOf grid.rowAttributesMI_Click)
             AddItem(Me, "Cell Attributes...", AddressOf grid.cellAttributesMI_Click)
             AddItem(Me, "Table Attributes...", AddressOf grid.tableAttributesMI_Click)
