@@ -33,6 +33,7 @@ Public Class MainForm : Inherits Form
         MyBase.OnLoad(e)
         _cellEditorTab = Editor.tpgLayoutTagEditor
         Editor.Initialize(_layout, Nothing)
+        Editor.SetTabSelectedInDefaultSize(_cellEditorTab.Text)
         If _autoExit Then BeginInvoke(New MethodInvoker(AddressOf Close))
     End Sub
 
@@ -81,11 +82,12 @@ Public Class MainForm : Inherits Form
         Return prefix & _nameCount
     End Function
 
-    ''' <summary>A control dropped from the toolbox: its prototype is added to the cell's markup.</summary>
+    ''' <summary>A control dropped from the toolbox: its prototype, with a fresh id for {0}, is added to the cell's markup.</summary>
     Private Sub Editor_NewControlDropping(ByVal e As DropEventArgs)
         Dim item As IDragNDropObject = e.Data
         Console.WriteLine("NewControlDropping: " & item.ObjectType)
-        e.Cell.Value = (e.Cell.StringValue & " " & String.Join(" ", item.GetGenTagPrototype)).Trim()
+        Dim prototype As String = String.Format(String.Join(" ", item.GetGenTagPrototype), NewName(item.ObjectType))
+        e.Cell.Value = (e.Cell.StringValue & " " & prototype).Trim()
         Editor.UpdateCellEditor(False)
     End Sub
 End Class
@@ -107,7 +109,7 @@ Public Class ToolboxItem : Implements IDragNDropObject
     End Function
     Public ReadOnly Property GetGenTagPrototype As String() Implements IDragNDropObject.GetGenTagPrototype
         Get
-            Return New String() {"<asp:TextBox id=""NewBox"" runat=""server"" />"}
+            Return New String() {"<asp:TextBox id=""{0}"" runat=""server"" />"}
         End Get
     End Property
     Public ReadOnly Property TableName As String Implements IDragNDropObject.TableName

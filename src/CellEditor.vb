@@ -24,6 +24,7 @@ Public Class CellEditor
     Private _cell As GridCell
     Private _loading As Boolean
     Private _dialog As CellEditorDialog
+    Private _tabPage As TabPage
 
     ''' <summary>
     ''' PerformClick does nothing on a hidden button, so this one raises Click itself.
@@ -122,11 +123,12 @@ Public Class CellEditor
     End Sub
 
     ''' <summary>
-    ''' When the cell editor dialog takes this control, it comes back to the editor tab once the
-    ''' dialog hides.
+    ''' When the cell editor dialog takes this control, it comes back to the tab page it was taken
+    ''' from once the dialog hides.
     ''' </summary>
     Protected Overrides Sub OnParentChanged(ByVal e As EventArgs)
         MyBase.OnParentChanged(e)
+        If TypeOf Parent Is TabPage Then _tabPage = Parent
         Dim dlg As CellEditorDialog = TryCast(FindForm(), CellEditorDialog)
         If dlg IsNot Nothing AndAlso dlg IsNot _dialog Then
             _dialog = dlg
@@ -138,9 +140,7 @@ Public Class CellEditor
     Private Sub Dialog_VisibleChanged(ByVal sender As Object, ByVal e As EventArgs)
         Dim dlg As Form = sender
         If dlg.Visible OrElse Not dlg.Contains(Me) Then Exit Sub
-        If _owner.tpgLayoutTagEditor IsNot Nothing Then
-            _owner.tpgLayoutTagEditor.Controls.Add(Me)
-        End If
+        If _tabPage IsNot Nothing Then _tabPage.Controls.Add(Me)
     End Sub
 
     Private Sub _editor_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _editor.TextChanged

@@ -150,7 +150,7 @@ Partial Public Class DataGridEditor
     End Function
 
     Public Function UpdateTagAttribute(tagIdentifier As String, attrname As String, attrval As String) As Boolean
-        dataGridView.UpdateTagAttribute(tagIdentifier, attrname, attrval)
+        Return dataGridView.UpdateTagAttribute(tagIdentifier, attrname, attrval)
 
     End Function
 

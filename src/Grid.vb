@@ -149,6 +149,8 @@ Partial Public Class Grid
             CurrentCell = GetFirstNonHeaderCell()
         End Try
 
+        ' Rows and columns take the sizes of their tags before the first screen.
+        Refresh()
         ' The top-left corner of the current cell's display rectangle becomes the selection
         ' start, so later drags and extended selections begin from it.
         _selectStartInfo = HitTest(GetCellDisplayRectangle(CurrentCell.ColumnIndex, CurrentCell.RowIndex, True).X, _

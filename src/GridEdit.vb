@@ -319,7 +319,8 @@ Partial Public Class Grid
 
     ''' <summary>
     ''' Pastes the copied block at the top-left selected cell, the grid growing to hold it. The
-    ''' block's spans replace those in the area it covers.
+    ''' block's spans replace those in the area it covers, the tags it overwrites are reported
+    ''' removed, and a pasted tag whose id the grid already uses gets a new one from the host.
     ''' </summary>
     Public Sub Paste() Implements ISupportsEdit.Paste
         If Not CanPaste() Then Exit Sub
@@ -332,6 +333,15 @@ Partial Public Class Grid
             If GetRow(r).IsSectionHeader Then bottom = r - 1 : Exit For
         Next
         UnmergeCells(top, left, bottom - top + 1, width)
+        Dim values(height - 1, width - 1) As String
+        Dim replaced As New ArrayList
+        For r As Integer = top To bottom
+            For c As Integer = left To left + width - 1
+                If _clipboard(r - top, c - left) IsNot Nothing Then values(r - top, c - left) = WithUniqueIds(_clipboard(r - top, c - left).Value)
+                If GetCell(r, c).StringValue <> "" Then replaced.Add(GetCell(r, c))
+            Next
+        Next
+        ReportRemovedTags(replaced)
         Dim spans As List(Of GridCell()) = CollectSpans()
         For r As Integer = top To bottom
             For c As Integer = left To left + width - 1
@@ -339,6 +349,7 @@ Partial Public Class Grid
                 Dim cell As GridCell = GetCell(r, c)
                 If cc Is Nothing Then Continue For
                 cell.SetColumnControl(cc)
+                cell.Value = values(r - top, c - left)
                 Dim last As GridCell = GetCell(Math.Min(bottom, r + cell.RowSpan - 1), Math.Min(left + width - 1, c + cell.CellSpan - 1))
                 If last IsNot cell Then spans.Add(New GridCell() {cell, last})
             Next
@@ -349,6 +360,30 @@ Partial Public Class Grid
         Refresh()
         RaiseCurrentTagChangedIfNecessary(False)
     End Sub
+
+    ''' <summary>
+    ''' The markup with each tag whose id is used in the grid renamed by the host (GetUniqueName).
+    ''' </summary>
+    Private Function WithUniqueIds(ByVal html As String) As String
+        Dim aspxParser As New Parser.ASPXParser
+        aspxParser.Parse(html)
+        For Each tag As Parser.Tag In aspxParser.GenAndAspInAllDomLevel
+            If Not tag.HasIdentifier OrElse Not IsTagIdUsed(tag.Identifier) Then Continue For
+            Dim cmd As New DataGridCommand(CommandType.GetUniqueName, New Object() {tag})
+            RaiseEvent SendCommand(cmd)
+            If cmd.ReturnObj IsNot Nothing Then tag.Attributes("id").Value = cmd.ReturnObj.ToString()
+        Next
+        Return aspxParser.ToString()
+    End Function
+
+    Private Function IsTagIdUsed(ByVal id As String) As Boolean
+        For Each row As GridRow In Rows
+            For Each cell As GridCell In row.Cells
+                If cell.SpannedBy Is cell AndAlso cell.StringValue <> "" AndAlso cell.GetTagByName(id) IsNot Nothing Then Return True
+            Next
+        Next
+        Return False
+    End Function
 
     Public Function CanCopy() As Boolean Implements ISupportsEdit.CanCopy
         Return GetSelectedCells().Count > 0

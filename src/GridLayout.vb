@@ -309,10 +309,8 @@ Partial Public Class Grid
     Public ReadOnly Property Position() As Position
         Get
             Dim p As New Position(Nothing)
-            If FirstDisplayedCell IsNot Nothing Then
-                p.UpperRow = FirstDisplayedCell.RowIndex
-                p.LeftColumn = FirstDisplayedCell.ColumnIndex
-            End If
+            p.UpperRow = FirstDisplayedScrollingRowIndex
+            p.LeftColumn = FirstDisplayedScrollingColumnIndex
             p.BottomRow = FirstDisplayedScrollingRowIndex + DisplayedRowCount(False) - 1
             p.RightColumn = FirstDisplayedScrollingColumnIndex + DisplayedColumnCount(False) - 1
             If CurrentCell IsNot Nothing Then

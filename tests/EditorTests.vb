@@ -34,13 +34,14 @@ Public Class EditorTests
     End Sub
 
     <Test()> Public Shared Sub SavedPositionRestoresSelection()
-        Dim p As New Position(Nothing)
-        p.UpperRow = 0 : p.LeftColumn = 0 : p.SelectedRow = 3 : p.SelectedColumn = 1
+        Dim first As MainForm = Host.Open()
+        Host.Click(Host.GridOf(first), 4, 1)
+        Dim p As Position = first.Editor.Position
         Dim form As MainForm = Host.Open(Host.Sample, p)
         Dim grid As Grid = Host.GridOf(form)
-        Check.Equal(3, grid.CurrentCell.RowIndex, "row")
+        Check.Equal(4, grid.CurrentCell.RowIndex, "row")
         Check.Equal(1, grid.CurrentCell.ColumnIndex, "column")
-        Check.Equal(3, form.Editor.Position.SelectedRow, "Position gives it back")
+        Check.IsTrue(form.Editor.Position.Compare(p), "Position gives it back")
     End Sub
 
     <Test()> Public Shared Sub CellEditorCommitsIntoCell()
@@ -48,6 +49,7 @@ Public Class EditorTests
         Dim grid As Grid = Host.GridOf(form)
         Host.Click(grid, 3, 1)
         Dim editor As SyntaxEditor = TextEditor(form)
+        Check.IsTrue(form.Editor.SplitContainer1.Panel2.Height > 200, "the example opens the editor pane")
         Check.Equal(CType(grid.GetCell(3, 1), GridCell).StringValue, editor.Text, "current cell loaded")
         editor.Text = "<asp:Label id=""E"" runat=""server"" />"
         Check.IsTrue(form.Editor.HasChangesOnCellEditor(), "has changes")
@@ -102,7 +104,8 @@ Public Class EditorTests
         CType(grid.GetCell(3, 1), GridCell).SetSelectedTag(0)
         Check.IsTrue(form.Editor.RenameSelectedTag("Renamed"), "host accepts")
         Check.IsTrue(CType(grid.GetCell(3, 1), GridCell).StringValue.Contains("id=""Renamed"""), "cell text")
-        form.Editor.UpdateTagAttribute("Renamed", "Text", "hello")
+        Check.IsTrue(form.Editor.UpdateTagAttribute("Renamed", "Text", "hello"), "set")
+        Check.IsTrue(Not form.Editor.UpdateTagAttribute("Missing", "Text", "hello"), "no such tag")
         Check.IsTrue(CType(grid.GetCell(3, 1), GridCell).StringValue.Contains("Text=""hello"""), "attribute set")
     End Sub
 End Class

@@ -90,12 +90,13 @@ Public Class GridTests
         Check.Equal("", Cell(grid, 3, 0).StringValue, "cut empties the cell")
         Host.Click(grid, 4, 1)
         grid.pasteMI_Click(Nothing, Nothing)
-        Check.Equal(a, Cell(grid, 4, 1).StringValue, "pasted over D")
+        Check.Equal(a, Cell(grid, 4, 1).StringValue, "pasted over D, the cut ids kept")
+        Check.IsTrue(Host.Removed.Contains("D"), "D reported")
         Host.Click(grid, 4, 0)
         grid.copyMI_Click(Nothing, Nothing)
         Host.Click(grid, 3, 0)
         grid.pasteMI_Click(Nothing, Nothing)
-        Check.IsTrue(Cell(grid, 3, 0).StringValue.Contains("""C"""), "copy keeps the source")
+        Check.IsTrue(Host.Sent(CommandType.GetUniqueName) IsNot Nothing AndAlso Not Cell(grid, 3, 0).StringValue.Contains("""C"""), "the copy gets a new id")
         Check.IsTrue(Cell(grid, 4, 0).StringValue.Contains("""C"""), "source kept")
     End Sub
 
@@ -175,6 +176,7 @@ Public Class GridTests
         dlg.Close()
         Application.DoEvents()
         Check.Equal(before, Cell(grid, 3, 0).StringValue, "closing without OK reverts")
+        Check.Equal(form.Editor.tcEditorTabControl, form.Editor.CurrentCellEditor.Parent.Parent, "editor back in its tab")
         grid.cellEditorMI_Click(Nothing, Nothing)
         dlg.Size = New Size(500, 400)
         FindBox(dlg).Text = "kept"
@@ -214,7 +216,9 @@ Public Class GridTests
         Dim grid As Grid = Host.GridOf(form)
         Dim footer As Integer = grid.GetFirstCellInSection(2).RowIndex
         Drag(grid, New ToolboxItem(), footer, 0)
-        Check.IsTrue(Cell(grid, footer, 0).StringValue.Contains("NewBox"), "new control dropped")
+        Drag(grid, New ToolboxItem(), footer, 0)
+        Dim ids As String() = Cell(grid, footer, 0).GetGenAndASPXTagsInAllDomLevel().Cast(Of GalvaVik.Designer.Parser.Tag).Select(Function(t) t.Identifier).ToArray()
+        Check.IsTrue(ids.Length = 2 AndAlso ids(0) <> ids(1), "two new controls, two ids")
         Host.Click(grid, 3, 0)
         Dim a As String = Cell(grid, 3, 0).StringValue
         Dim start As Rectangle = grid.GetCellDisplayRectangle(0, 3, False)
@@ -226,6 +230,9 @@ Public Class GridTests
     <Test()> Public Shared Sub PaintsWithoutErrors()
         Dim form As MainForm = Host.Open()
         Dim grid As Grid = Host.GridOf(form)
+        Dim height As Integer = grid.GetRow(1).Height
+        grid.Refresh()
+        Check.Equal(grid.GetRow(1).Height, height, "title row sized to its tag on the first screen")
         grid.SetSpannedCellSelected(0, 3, 2, 1)
         Using bmp As New Bitmap(grid.Width, grid.Height)
             grid.DrawToBitmap(bmp, New Rectangle(Point.Empty, grid.Size))
