@@ -72,5 +72,6 @@ Public Class ColumnHeaderCell : Inherits System.Windows.Forms.DataGridViewColumn
         If dragRight Then
             graphics.DrawLine(pe, Convert.ToSingle(cellBounds.X + cellBounds.Width - 1), Convert.ToSingle(cellBounds.Y), Convert.ToSingle(cellBounds.X + cellBounds.Width - 1), Convert.ToSingle(cellBounds.Y + cellBounds.Height))
         End If
+        pe.Dispose()
     End Sub
 End Class

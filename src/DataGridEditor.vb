@@ -83,6 +83,7 @@ Partial Public Class DataGridEditor
     Private _layoutMgr As BaseLayout
     Private WithEvents mainForm As System.Windows.Forms.Form
     Public currentTabTitle As String = ""
+    Private _selectedTab As TabPage
     Public _isMaximized As Boolean = False
     ''' <summary>
     ''' Holds the last instance that ran Initialize. It is Nothing until then.
@@ -424,7 +425,7 @@ Partial Public Class DataGridEditor
         RaiseEvent SendCommand(codeTabCommand)
         If tcEditorTabControl.TabPages.Count = 0 Then
             If Not IsNothing(tcEditorTabControl.Controls) Then
-                tpgLayoutTagEditor = tcEditorTabControl.Controls(dge_BaseTabName)
+                tpgLayoutTagEditor = If(tcEditorTabControl.Controls(dge_BaseTabName), tpgLayoutTagEditor)
                 tcEditorTabControl.TabPages.Clear()
 
             End If
@@ -473,7 +474,7 @@ Partial Public Class DataGridEditor
         RaiseEvent SendCommand(codeTabCommand)
         If tcEditorTabControl.TabPages.Count = 0 Then
             If Not IsNothing(tcEditorTabControl.Controls) Then
-                tpgLayoutTagEditor = tcEditorTabControl.Controls(dge_BaseTabName)
+                tpgLayoutTagEditor = If(tcEditorTabControl.Controls(dge_BaseTabName), tpgLayoutTagEditor)
                 tcEditorTabControl.TabPages.Clear()
             End If
 
@@ -501,6 +502,7 @@ Partial Public Class DataGridEditor
                 CodeBehindImg = Utils.LoadImageResource("cs.gif", dataGridView)
             End If
 
+            If formulaImg IsNot Nothing Then tabImgList.Images.AddRange(New Image() {formulaImg, aspxImg, DataSourceImg, CodeBehindImg})
             tcEditorTabControl.ImageList = tabImgList
 
             Dim count As Integer = 0
@@ -579,8 +581,9 @@ Partial Public Class DataGridEditor
 
     Private Sub tcEditorTabControl_SelectionChanged(sender As Object, e As EventArgs) Handles tcEditorTabControl.SelectedIndexChanged
         Dim tabControl As TabControl = DirectCast(sender, TabControl)
-        Dim selectedTab As TabPage = Nothing
-        Dim oldTab As TabPage = Nothing
+        Dim selectedTab As TabPage = tabControl.SelectedTab
+        Dim oldTab As TabPage = _selectedTab
+        _selectedTab = selectedTab
 
         If selectedTab IsNot Nothing AndAlso oldTab IsNot Nothing Then
             currentTabTitle = selectedTab.Text

@@ -907,6 +907,7 @@ Public Class GridCell
             gp.AddLine(New Point(cellBounds.X, cellBounds.Y + 6), New Point(cellBounds.X + 6, cellBounds.Y))
             gp.AddLine(New Point(cellBounds.X + 6, cellBounds.Y), New Point(cellBounds.X, cellBounds.Y))
             graphic.FillPath(Brushes.LawnGreen, gp)
+            gp.Dispose()
         End If
 
         Dim isTopSelected As Boolean = False
@@ -999,6 +1000,7 @@ Public Class GridCell
                 CType(cellBounds.Y + cellBounds.Height, Single))
         End If
         ' The 2 px pen is drawn 1 px inside each edge so the line stays within cellBounds.
+        BorderPen.Dispose()
         BorderPen = New Pen(_SelectionColor, CType(2, Single))
         If isTopSelected Then graphic.DrawLine(BorderPen, CType(cellBounds.X, Single), CType(cellBounds.Y + 1, Single), CType(cellBounds.X + cellBounds.Width, Single), _
                     CType(cellBounds.Y + 1, Single))
@@ -1008,6 +1010,7 @@ Public Class GridCell
                     CType(cellBounds.Y + cellBounds.Height, Single))
         If isRightSelected Then graphic.DrawLine(BorderPen, CType(cellBounds.X + cellBounds.Width - 1, Single), CType(cellBounds.Y, Single), CType(cellBounds.X + cellBounds.Width - 1, Single), _
                     CType(cellBounds.Y + cellBounds.Height, Single))
+        BorderPen.Dispose()
 
         ' The clickable area is sized from the base edit image whichever image is showing, and
         ' sits 1 px inside the top-right corner.

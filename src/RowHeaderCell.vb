@@ -132,6 +132,7 @@ Public Class RowHeaderCell
 
             graphics.DrawLine(pen, Convert.ToSingle(cellBounds.X), Convert.ToSingle(cellBounds.Y + cellBounds.Height - 1), Convert.ToSingle(cellBounds.X + cellBounds.Width), Convert.ToSingle(cellBounds.Y + cellBounds.Height - 1))
         End If
+        pen.Dispose()
     End Sub
 
 End Class
