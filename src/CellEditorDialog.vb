@@ -19,7 +19,7 @@ Partial Public Class CellEditorDialog : Inherits Form
     End Function
 
 
-#Region "Begin new code"
+#Region "Controls"
 
 
     Public WithEvents pnlContent As System.Windows.Forms.Panel
@@ -90,7 +90,7 @@ Partial Public Class CellEditorDialog : Inherits Form
 
 
 #Region "Editor"
-    Private WithEvents editor As Button
+    Private WithEvents dummyButton As Button
 #End Region
 
 #Region "Button processing"
@@ -141,14 +141,14 @@ Partial Public Class CellEditorDialog : Inherits Form
     Public Sub InitializeHandlers()
         ' Call after the CellEditor is in the panel; its DummyButton's Click is then handled as
         ' the editor's change signal.
-        editor = CType(pnlContent.Controls(0), CellEditor).DummyButton
+        dummyButton = CType(pnlContent.Controls(0), CellEditor).DummyButton
     End Sub
 
 
     ''' <summary>
     ''' Cancel is enabled only while the editor reports unsaved changes.
     ''' </summary>
-    Private Sub editor_SelectionChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles editor.Click
+    Private Sub dummyButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles dummyButton.Click
         If pnlContent.Controls.Count > 0 Then
             If CType(pnlContent.Controls(0), CellEditor).HasChanges() Then
                 CancelButton.Enabled = True
@@ -166,7 +166,7 @@ Partial Public Class CellEditorDialog : Inherits Form
     ''' Every close is cancelled and turned into a hide so the same dialog and editor can be shown
     ''' again; unless OK was clicked, edits are reverted first.
     ''' </summary>
-    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub CellEditorDialog_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
 
         If Not OKbuttonClicked Then
             'Cancel and though click "x" button

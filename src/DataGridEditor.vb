@@ -26,7 +26,7 @@ Partial Public Class DataGridEditor
     ''' the capture has to stay ahead of the toggle. With no rows or columns the index stays 0, and
     ''' any error in these steps is swallowed.
     ''' </summary>
-    Private Sub SplitContainer1Resize(sender As Object, e As EventArgs) Handles dataGridView.Resize, cellEditor.Resize
+    Private Sub GridOrEditor_Resize(sender As Object, e As EventArgs) Handles dataGridView.Resize, cellEditor.Resize
         Dim i As Integer = 0
         Dim j As Integer
         Try
@@ -155,7 +155,7 @@ Partial Public Class DataGridEditor
 
     End Function
 
-    Private Sub dataGridView_GenTagRemovingFromCell(e As RemoveFromGridEventArgs) Handles dataGridView.RemoveFromGrid
+    Private Sub dataGridView_RemoveFromGrid(e As RemoveFromGridEventArgs) Handles dataGridView.RemoveFromGrid
         RaiseEvent RemoveFromGrid(e)
     End Sub
 
@@ -172,7 +172,7 @@ Partial Public Class DataGridEditor
         RaiseEvent RequireUndoRedoButtonChange()
     End Sub
 
-    Private Sub dataGridView_LostFocus1(sender As Object, e As EventArgs) Handles dataGridView.LostFocus
+    Private Sub dataGridView_LostFocus(sender As Object, e As EventArgs) Handles dataGridView.LostFocus
         RaiseEvent RequireUndoRedoButtonChange()
     End Sub
 
@@ -294,7 +294,7 @@ Partial Public Class DataGridEditor
         End Get
     End Property
 
-    Private Sub quickEditor_RequireUndoRedoButtonChange() Handles cellEditor.RequireUndoRedoButtonChange
+    Private Sub cellEditor_RequireUndoRedoButtonChange() Handles cellEditor.RequireUndoRedoButtonChange
         RaiseEvent RequireUndoRedoButtonChange()
     End Sub
 
@@ -546,9 +546,9 @@ Partial Public Class DataGridEditor
     Public Sub MainForm_SizeChanged(sender As Object, e As EventArgs)
         Try
             If DesignerSettings.Current.ViewFormulaEditor = True Then
-                Dim aValue As Boolean
+                Dim wasCollapsed As Boolean
                 If Me.Size.Height > 0 AndAlso Me.Size.Height > (SplitContainer1.Panel1MinSize * 2) Then
-                    aValue = SplitContainer1.Panel1Collapsed
+                    wasCollapsed = SplitContainer1.Panel1Collapsed
                     SplitContainer1.Panel1Collapsed = False
                     If Me.Size.Height > 300 Then
                         SplitContainer1.SplitterDistance -= 1
@@ -557,7 +557,7 @@ Partial Public Class DataGridEditor
                         SplitContainer1.SplitterDistance += 1
                         SplitContainer1.SplitterDistance -= 1
                     End If
-                    If aValue = True Then
+                    If wasCollapsed = True Then
                         SplitContainer1.Panel1Collapsed = True
                     End If
                 End If

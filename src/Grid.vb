@@ -88,7 +88,7 @@ Partial Public Class Grid
     ''' </summary>
     Public Sub Initialize(ByVal layoutMgr As BaseLayout, ByVal position As Position)
         _layoutMgr = layoutMgr
-        _currentTagtId = ""
+        _currentTagId = ""
 
         'create menu manager
         cellMenu = New CellMenu(Me)
@@ -176,7 +176,7 @@ Partial Public Class Grid
         _rightMouseDownTag = Nothing
         _draggedGenTagName = Nothing
         ' Drops mouse, drag and tag state that belongs to the previous layout.
-        _currentTagtId = ""
+        _currentTagId = ""
 
         Dim cutIndex As Integer = 1
         InitializeCols(layout)
@@ -241,9 +241,9 @@ Partial Public Class Grid
                 Dim rowCell As GridCell = DirectCast(cells(i), GridCell)
                 If Not rowCellCanUse(i) AndAlso rowCell Is rowCell.SpannedBy Then
                     Dim s As String = AttributeType.GetAttributeValue(rowCell.SpannedBy.Attributes, "style")
-                    Dim attritbues As AttributeType() = rowCell.Attributes
-                    attritbues = AttributeType.AddOrUpdateAttribute(attritbues, "style", "display:none;" & s)
-                    rowCell.SetAttributes(attritbues, False)
+                    Dim attrs As AttributeType() = rowCell.Attributes
+                    attrs = AttributeType.AddOrUpdateAttribute(attrs, "style", "display:none;" & s)
+                    rowCell.SetAttributes(attrs, False)
                 End If
             Next
         Next
@@ -491,6 +491,6 @@ Partial Public Class Grid
     ''' <summary>
     ''' Cleared to "" by both Initialize and LoadLayout, so no tag id survives a reload.
     ''' </summary>
-    Dim _currentTagtId As String = ""
+    Dim _currentTagId As String = ""
 
 End Class

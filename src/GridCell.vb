@@ -826,8 +826,8 @@ Public Class GridCell
 
         For Each labelTag In Me._displayedTags
             Dim textWidth As Single = SharedUtils.MeasureDisplayStringWidth(graphic, labelTag.Identifier, SelectedStyle.Font)
-            Dim top As Single
-            top = CType(cellBounds.X + cellStyle.Padding.Left, Single)
+            Dim buttonLeft As Single
+            buttonLeft = CType(cellBounds.X + cellStyle.Padding.Left, Single)
             ' With the default padding this puts the button 15 px below the cell top (7 + 10 - 5 +
             ' 3). The button is 25 + 2 - 6 = 21 px high, leaving a 4 px gap before the next one.
             Dim textStartOffset As Single = CType(lineTop - Convert.ToSingle(Me._cellTextSpace) / 2 + gap / 2, Single)
@@ -839,7 +839,7 @@ Public Class GridCell
             If Me._selectedTags.Contains(labelTag) Then
                 ' The highlight extends 4 px beyond the button on each side: (2 + 1 + 1) * 2 = 8
                 ' px is added to the width and height.
-                Dim selectXStartDec As Single = CType(top - 3 - 1, Single)
+                Dim selectXStartDec As Single = CType(buttonLeft - 3 - 1, Single)
                 Dim selectYStartDec As Single = CType(textStartOffset - 3 - 1, Single)
                 Dim selectXWidth As Single = CType(longestTagWidth + 2 + 14 + (2 + 1 + selectDecoratorSize) * 2, Single)
                 Dim selectYHeight As Single = rectangleHeight + (2 + 1 + selectDecoratorSize) * 2
@@ -861,24 +861,24 @@ Public Class GridCell
 
             ' Field labels use the grey brush; every other control uses the blue one.
             If labelTag.Name.ToLower() = "gen:fieldlabel" Then
-                graphic.FillRectangle(_nonEditableCtrlColor, top, textStartOffset, rectangleWidth, rectangleHeight)
+                graphic.FillRectangle(_nonEditableCtrlBrush, buttonLeft, textStartOffset, rectangleWidth, rectangleHeight)
             Else
-                graphic.FillRectangle(GridCell._editableCtrlBrush, top, textStartOffset, rectangleWidth, rectangleHeight)
+                graphic.FillRectangle(GridCell._editableCtrlBrush, buttonLeft, textStartOffset, rectangleWidth, rectangleHeight)
             End If
 
             ' The hit areas are rebuilt on every paint, so IsInButtonLabelArea reflects only the
             ' most recent paint.
-            _ButtonLabelAreas.Add(New Drawing.Rectangle(CInt(top), CInt(textStartOffset), CInt(rectangleWidth), CInt(rectangleHeight)))
+            _ButtonLabelAreas.Add(New Drawing.Rectangle(CInt(buttonLeft), CInt(textStartOffset), CInt(rectangleWidth), CInt(rectangleHeight)))
 
             Dim buttonShadowSize As Single = 1
             Dim decoratorBrush As Brush = Brushes.White
             If Me._selectedTags.Contains(labelTag) Then
                 decoratorBrush = Brushes.LightGreen
             End If
-            graphic.FillRectangle(decoratorBrush, top, textStartOffset, buttonShadowSize, buttonShadowSize)
-            graphic.FillRectangle(decoratorBrush, top + rectangleWidth - buttonShadowSize, textStartOffset, buttonShadowSize, buttonShadowSize)
-            graphic.FillRectangle(decoratorBrush, top, textStartOffset + rectangleHeight - buttonShadowSize, buttonShadowSize, buttonShadowSize)
-            graphic.FillRectangle(decoratorBrush, top + rectangleWidth - buttonShadowSize, textStartOffset + rectangleHeight - buttonShadowSize, buttonShadowSize, buttonShadowSize)
+            graphic.FillRectangle(decoratorBrush, buttonLeft, textStartOffset, buttonShadowSize, buttonShadowSize)
+            graphic.FillRectangle(decoratorBrush, buttonLeft + rectangleWidth - buttonShadowSize, textStartOffset, buttonShadowSize, buttonShadowSize)
+            graphic.FillRectangle(decoratorBrush, buttonLeft, textStartOffset + rectangleHeight - buttonShadowSize, buttonShadowSize, buttonShadowSize)
+            graphic.FillRectangle(decoratorBrush, buttonLeft + rectangleWidth - buttonShadowSize, textStartOffset + rectangleHeight - buttonShadowSize, buttonShadowSize, buttonShadowSize)
             graphic.DrawString(labelTag.Identifier, SelectedStyle.Font, Brushes.White, CType(cellBounds.X + cellStyle.Padding.Left + 1 + 7, Single), lineTop + 1)
             lineTop += lineHeight
         Next
@@ -890,9 +890,9 @@ Public Class GridCell
         For Each checkTag In Me._displayedTags
             ' The grid is asked once per tag whether that tag should be underlined; the reply
             ' comes back in ReturnObj.
-            Dim cmdGetSelectedCtrl As DataGridCommand = New DataGridCommand(CommandType.PaintCellHitCheck, New Object() {checkTag})
-            Me.Grid.RaiseSendCommand(cmdGetSelectedCtrl)
-            If Convert.ToBoolean(cmdGetSelectedCtrl.ReturnObj) Then
+            Dim hitCheckCommand As DataGridCommand = New DataGridCommand(CommandType.PaintCellHitCheck, New Object() {checkTag})
+            Me.Grid.RaiseSendCommand(hitCheckCommand)
+            If Convert.ToBoolean(hitCheckCommand.ReturnObj) Then
                 Dim underLineTextWidth As Single = SharedUtils.MeasureDisplayStringWidth(graphic, checkTag.Identifier, SelectedStyle.Font)
                 graphic.DrawLine(Pens.White, CSng(cellBounds.X + cellStyle.Padding.Left + 2 + 7), lineTop + lineHeight, underLineTextWidth + cellBounds.X + cellStyle.Padding.Left + 7, lineTop + lineHeight)
             End If
@@ -1058,10 +1058,10 @@ Public Class GridCell
             _parser = New ASPXParser()
             _parser.Parse(value.ToString())
 
-            Dim tagsInCurrentDevLevel As ArrayList = Me._parser.GenAndAspInCurrentDomLevel
+            Dim tagsInCurrentDomLevel As ArrayList = Me._parser.GenAndAspInCurrentDomLevel
             Dim tagList As ArrayList = New ArrayList()
             Dim formattedStringList As ArrayList = New ArrayList()
-            For Each parsedTag As Tag In tagsInCurrentDevLevel
+            For Each parsedTag As Tag In tagsInCurrentDomLevel
                 If parsedTag.HasIdentifier Then
                     formattedStringList.Add(parsedTag.Identifier)
                     tagList.Add(parsedTag)
@@ -1144,7 +1144,7 @@ Public Class GridCell
     Private _cellTextSpace As Integer = 10
     Private _fontHeight As Integer = 15
     Private Shared _editableCtrlBrush As Brush = New SolidBrush(Color.FromArgb(48, 115, 165))
-    Private Shared _nonEditableCtrlColor As Brush = New SolidBrush(Color.FromArgb(96, 96, 96))
+    Private Shared _nonEditableCtrlBrush As Brush = New SolidBrush(Color.FromArgb(96, 96, 96))
     Private Shared _SelectionColor As Color = Color.FromArgb(72, 183, 180)
 
     ''' <summary>

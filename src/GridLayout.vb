@@ -483,8 +483,8 @@ Partial Public Class Grid
     Public Sub RaiseCurrentTagChangedIfNecessary(ByVal force As Boolean)
         Dim tag As Parser.Tag = GetSelectedTag()
         Dim id As String = If(tag Is Nothing, "", tag.Identifier)
-        If force OrElse id <> _currentTagtId Then
-            _currentTagtId = id
+        If force OrElse id <> _currentTagId Then
+            _currentTagId = id
             RaiseEvent CurrentTagChanged(tag)
         End If
     End Sub
