@@ -37,7 +37,7 @@ Public Class ColumnHeaderCell : Inherits System.Windows.Forms.DataGridViewColumn
         ' Resetting the state to plain Visible drops the grid's own selection look, so only the
         ' colours set below mark selection.
         cellState = DataGridViewElementStates.Visible
-        Dim col As GridColumn = CType(Me.DataGridView, Grid).GetColumn(Me.ColumnIndex)
+        Dim col As GridColumn = Me.Grid.GetColumn(Me.ColumnIndex)
 
         If col.Selected Then
             cellStyle.BackColor = Color.FromArgb(248, 214, 152)

@@ -376,8 +376,7 @@ Partial Public Class DataGridEditor
         If tag Is Nothing Then
             ResetTabs()
         Else
-            Dim ctrlName As String = tag.Identifier
-            ResetTabs(ctrlName)
+            ResetTabs(tag.Identifier)
         End If
 
         tcEditorTabControl.ResumeLayout()
@@ -392,8 +391,7 @@ Partial Public Class DataGridEditor
     Public Sub UpdateCodeTabs(tagId As String, Optional needToFocus As Boolean = True)
         tcEditorTabControl.SuspendLayout()
 
-        Dim ctrlName As String = tagId
-        ResetTabs(ctrlName)
+        ResetTabs(tagId)
 
         If Not currentTabTitle Is Nothing AndAlso currentTabTitle.Trim() <> "" Then
             If Not tcEditorTabControl.TabPages.Count = 0 Then
@@ -481,9 +479,6 @@ Partial Public Class DataGridEditor
             dataGridView.Focus()
 
             Dim language = AppInfoSettings.Current.GetCodeLanguageFromString()
-
-            Dim imgKey As String = Nothing
-            Dim imgGif As Bitmap = Nothing
 
             Dim tabImgList As ImageList = New ImageList()
 

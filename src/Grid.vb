@@ -102,7 +102,7 @@ Partial Public Class Grid
             _tableAttributes = AttributeType.Clone(layoutMgr.DataLayout.TableAttributes)
         Else
             LoadLayout(layoutMgr.GetPrototype(), True)
-            _tableAttributes = CType(New ArrayList().ToArray(GetType(AttributeType)), AttributeType())
+            _tableAttributes = New ArrayList().ToArray(GetType(AttributeType))
         End If
 
         ' Any exception while restoring the position falls back to the first non-header cell.
@@ -237,7 +237,6 @@ Partial Public Class Grid
         For Each row As GridRow In rowsOfPrototype
             Dim cells As ArrayList = row.GetCells
             For i As Integer = 0 To cells.Count - 1
-                Dim cell As GridCell = GetFirstNonHeaderCell
                 Dim rowCell As GridCell = DirectCast(cells(i), GridCell)
                 If Not rowCellCanUse(i) AndAlso rowCell Is rowCell.SpannedBy Then
                     Dim s As String = AttributeType.GetAttributeValue(rowCell.SpannedBy.Attributes, "style")
@@ -360,8 +359,6 @@ Partial Public Class Grid
     End Sub
 
     Public Function VersionConflictPageRecreateContinue() As Boolean
-        Dim item As New ToolStripMenuItem
-
         Return False
     End Function
 

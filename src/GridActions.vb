@@ -482,7 +482,7 @@ nextRow:
         Dim cells As ArrayList = GetSelectedCells()
         ' cells(0) is read only after IsOnlyOneCellSelected is true, because AndAlso
         ' short-circuits.
-        Dim onlyOneCellSelected As Boolean = If(IsOnlyOneCellSelected AndAlso (CType(cells(0), GridCell).StringValue.Trim = ""), True, False)
+        Dim onlyOneCellSelected As Boolean = IsOnlyOneCellSelected AndAlso CType(cells(0), GridCell).StringValue.Trim = ""
         If onlyOneCellSelected Then
             Dim cell As GridCell = CType(cells(0), GridCell)
             Dim cmd As New DataGridCommand(CommandType.ApplyTabContainer, New Object() {"", GetCellSection(cell)})
@@ -514,7 +514,7 @@ nextRow:
         'Need to create commands for Undo to work. The Command Manager is accessible only thru the MainWindow. So send the commands out
 
         Dim cells As ArrayList = GetSelectedCells()
-        Dim onlyOneCellSelected As Boolean = If(IsOnlyOneCellSelected AndAlso CType(cells(0), GridCell).StringValue.Trim = "", True, False)
+        Dim onlyOneCellSelected As Boolean = IsOnlyOneCellSelected AndAlso CType(cells(0), GridCell).StringValue.Trim = ""
         If onlyOneCellSelected Then
             Dim cell As GridCell = CType(cells(0), GridCell)
             Dim cmd As New DataGridCommand(CommandType.ApplyAccordion, New Object() {"", GetCellSection(cell)})
@@ -575,7 +575,6 @@ nextRow:
     ''' expanded is up to the SendCommand handler.
     ''' </summary>
     Private Sub ShowHideToolBox(ByVal cmdType As CommandType)
-        Dim tagParser As Parser.Tag = GetTagForContextMenu()
         Dim cmd As DataGridCommand = New DataGridCommand(cmdType, New Object() {True})
         RaiseEvent SendCommand(cmd)
     End Sub
@@ -600,8 +599,7 @@ nextRow:
         cellEd.SetCell(spannedCell)
         cellEd.UpdateToolbarState()
 
-        Dim uc As UserControl = cellEd
-        uc.Dock = DockStyle.Fill
+        cellEd.Dock = DockStyle.Fill
         cellEdDlg = DataGridEditor.CurrentInstance.CurrentCellEditorDialog
         ' Cleared so an OK from a previous opening is not taken as this one's.
         cellEdDlg.OKbuttonClicked = False
@@ -630,7 +628,7 @@ nextRow:
         ' Show.
         With cellEdDlg
             .pnlContent.Controls.Clear()
-            .pnlContent.Controls.Add(uc)
+            .pnlContent.Controls.Add(cellEd)
             .Owner = mainWindow
             .Show()
             .InitializeHandlers()

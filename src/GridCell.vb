@@ -188,8 +188,7 @@ Public Class GridCell
     ''' The owner is always the upper-left cell of its span.
     ''' </summary>
     Friend Function GetUpperLeftSpanCell() As GridCell
-        Dim cell As GridCell = Me.SpannedBy
-        Return cell
+        Return Me.SpannedBy
     End Function
 
     ''' <summary>
@@ -457,11 +456,6 @@ Public Class GridCell
     End Function
 
     Public Function GetTextUnderMouse(ByVal mousePos As Drawing.Point) As String
-        Dim textUnderMouse As String = ""
-        ' With cutOverflow False the rectangle is the whole cell, even where it is scrolled partly
-        ' out of view.
-        Dim cellDisplayRect As System.Drawing.Rectangle = Grid.GetCellDisplayRectangle( _
-        Me.ColumnIndex, Me.RowIndex, False)
         Dim formattedStrings As String() = Me.FormattedValueArray()
         Dim index As Integer = Me.GetTagIndexUnderMouse(mousePos)
         If index < 0 Then
@@ -471,7 +465,8 @@ Public Class GridCell
     End Function
 
     Public Function GetTagIndexUnderMouse(ByVal mousePos As Drawing.Point) As Integer
-        Dim textUnderMouse As String = ""
+        ' With cutOverflow False the rectangle is the whole cell, even where it is scrolled partly
+        ' out of view.
         Dim cellDisplayRect As System.Drawing.Rectangle = Grid.GetCellDisplayRectangle( _
             Me.ColumnIndex, Me.RowIndex, False)
         Dim formattedStrings() As String = Me.FormattedValueArray()
@@ -758,13 +753,13 @@ Public Class GridCell
 
     Protected Overrides Sub Paint(ByVal graphic As System.Drawing.Graphics, ByVal clipBounds As System.Drawing.Rectangle, ByVal cellBounds As System.Drawing.Rectangle, ByVal rowIndex As Integer, ByVal cellState As System.Windows.Forms.DataGridViewElementStates, ByVal value As Object, ByVal formattedValue As Object, ByVal errorText As String, ByVal cellStyle As System.Windows.Forms.DataGridViewCellStyle, ByVal advancedBorderStyle As System.Windows.Forms.DataGridViewAdvancedBorderStyle, ByVal paintParts As System.Windows.Forms.DataGridViewPaintParts)
         If _cellEditImage Is Nothing Then
-            _cellEditImage = CType(Utils.LoadImageResource("cell_edit.png", Me.Grid), Drawing.Image)
+            _cellEditImage = Utils.LoadImageResource("cell_edit.png", Me.Grid)
         End If
         If _cellEditHoverImage Is Nothing Then
-            _cellEditHoverImage = CType(Utils.LoadImageResource("cell_edit_hover.png", Me.Grid), Drawing.Image)
+            _cellEditHoverImage = Utils.LoadImageResource("cell_edit_hover.png", Me.Grid)
         End If
         If _cellEditHoverWithTooltipsImage Is Nothing Then
-            _cellEditHoverWithTooltipsImage = CType(Utils.LoadImageResource("cell_edit_hover_with_tooltips.png", Me.Grid), Drawing.Image)
+            _cellEditHoverWithTooltipsImage = Utils.LoadImageResource("cell_edit_hover_with_tooltips.png", Me.Grid)
         End If
 
         ' Clear any button label areas
@@ -827,21 +822,21 @@ Public Class GridCell
         For Each labelTag In Me._displayedTags
             Dim textWidth As Single = SharedUtils.MeasureDisplayStringWidth(graphic, labelTag.Identifier, SelectedStyle.Font)
             Dim buttonLeft As Single
-            buttonLeft = CType(cellBounds.X + cellStyle.Padding.Left, Single)
+            buttonLeft = cellBounds.X + cellStyle.Padding.Left
             ' With the default padding this puts the button 15 px below the cell top (7 + 10 - 5 +
             ' 3). The button is 25 + 2 - 6 = 21 px high, leaving a 4 px gap before the next one.
-            Dim textStartOffset As Single = CType(lineTop - Convert.ToSingle(Me._cellTextSpace) / 2 + gap / 2, Single)
+            Dim textStartOffset As Single = lineTop - Convert.ToSingle(Me._cellTextSpace) / 2 + gap / 2
             rectangleWidth = (textWidth + 2) + 14
-            Dim rectangleHeight As Single = CType(lineHeight + 2 - gap, Single)
+            Dim rectangleHeight As Single = lineHeight + 2 - gap
 
             Const selectDecoratorSize As Single = 1
             ' DRAW THE SELECTED TAG
             If Me._selectedTags.Contains(labelTag) Then
                 ' The highlight extends 4 px beyond the button on each side: (2 + 1 + 1) * 2 = 8
                 ' px is added to the width and height.
-                Dim selectXStartDec As Single = CType(buttonLeft - 3 - 1, Single)
-                Dim selectYStartDec As Single = CType(textStartOffset - 3 - 1, Single)
-                Dim selectXWidth As Single = CType(longestTagWidth + 2 + 14 + (2 + 1 + selectDecoratorSize) * 2, Single)
+                Dim selectXStartDec As Single = buttonLeft - 3 - 1
+                Dim selectYStartDec As Single = textStartOffset - 3 - 1
+                Dim selectXWidth As Single = longestTagWidth + 2 + 14 + (2 + 1 + selectDecoratorSize) * 2
                 Dim selectYHeight As Single = rectangleHeight + (2 + 1 + selectDecoratorSize) * 2
                 graphic.FillRectangle(Brushes.LightGreen, selectXStartDec, selectYStartDec, selectXWidth, selectYHeight)
 
@@ -1001,7 +996,7 @@ Public Class GridCell
         End If
         ' The 2 px pen is drawn 1 px inside each edge so the line stays within cellBounds.
         BorderPen.Dispose()
-        BorderPen = New Pen(_SelectionColor, CType(2, Single))
+        BorderPen = New Pen(_SelectionColor, 2)
         If isTopSelected Then graphic.DrawLine(BorderPen, CType(cellBounds.X, Single), CType(cellBounds.Y + 1, Single), CType(cellBounds.X + cellBounds.Width, Single), _
                     CType(cellBounds.Y + 1, Single))
         If isBottomSelected Then graphic.DrawLine(BorderPen, CType(cellBounds.X, Single), CType(cellBounds.Y + cellBounds.Height - 1, Single), CType(cellBounds.X + cellBounds.Width, Single), _
@@ -1014,15 +1009,15 @@ Public Class GridCell
 
         ' The clickable area is sized from the base edit image whichever image is showing, and
         ' sits 1 px inside the top-right corner.
-        _cellEditButtonArea.X = CType(cellBounds.X + cellBounds.Width - _cellEditImage.Width - 1, Integer)
-        _cellEditButtonArea.Y = CType(cellBounds.Y + 1, Integer)
+        _cellEditButtonArea.X = cellBounds.X + cellBounds.Width - _cellEditImage.Width - 1
+        _cellEditButtonArea.Y = cellBounds.Y + 1
         _cellEditButtonArea.Width = _cellEditImage.Width
         _cellEditButtonArea.Height = _cellEditImage.Height
 
         If _currentEditImage IsNot Nothing Then
             Dim editImageArea As Rectangle
-            editImageArea.X = CInt(cellBounds.X + cellBounds.Width - _currentEditImage.Width - 1)
-            editImageArea.Y = CInt(cellBounds.Y + 1)
+            editImageArea.X = cellBounds.X + cellBounds.Width - _currentEditImage.Width - 1
+            editImageArea.Y = cellBounds.Y + 1
             editImageArea.Width = _currentEditImage.Width
             editImageArea.Height = _currentEditImage.Height
             graphic.DrawImage(_currentEditImage, editImageArea)
@@ -1111,8 +1106,7 @@ Public Class GridCell
         If Me._requiredHeight < 34 Then
             Me._requiredHeight = 34
         End If
-        Dim flag As Boolean = MyBase.SetValue(rowIndex, value)
-        Return flag
+        Return MyBase.SetValue(rowIndex, value)
     End Function
 
     Private Function GetLongestTagWidth(ByVal tagList As ArrayList, ByVal graphic As Drawing.Graphics) As Single

@@ -85,7 +85,7 @@ Public Class RowHeaderCell
         ' Keeps only Visible and drops flags such as Selected before the base paints, so the
         ' background depends only on the cellStyle set below.
         cellState = DataGridViewElementStates.Visible
-        Dim currentRow As GridRow = CType(Me.DataGridView, Grid).GetRow(rowIndex)
+        Dim currentRow As GridRow = Me.Grid.GetRow(rowIndex)
         ' The row gets the tint when it is selected as a whole or when any of its cells is
         ' selected.
         If currentRow.Selected Then
@@ -100,11 +100,9 @@ Public Class RowHeaderCell
         Dim headerOffset As Single = Convert.ToSingle(Me.ContentBounds.Height)
 
         If Not formattedValue Is Nothing AndAlso formattedValue.ToString() <> "" Then
-            Dim textWidth As Single = graphics.MeasureString(formattedValue.ToString(), Font).Width
-            Dim b As Brush = Brushes.Black
             ' Always drawn 8 pixels right of and below the top-left corner, whatever the style
             ' alignment.
-            graphics.DrawString(formattedValue.ToString(), Font, b, cellBounds.X + 8, cellBounds.Y + 8)
+            graphics.DrawString(formattedValue.ToString(), Font, Brushes.Black, cellBounds.X + 8, cellBounds.Y + 8)
         End If
         MyBase.Paint(graphics, clipBounds, cellBounds, rowIndex, cellState, value, formattedValue, errorText, cellStyle, advancedBorderStyle, DataGridViewPaintParts.Border)
 

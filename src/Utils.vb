@@ -97,7 +97,6 @@ Public Class Utils
     ''' whatever style holds.
     ''' </summary>
     Public Shared Function GetTextAlignment(ByVal attrs() As AttributeType) As TextAlignmentType
-        Dim align As TextAlignmentType = TextAlignmentType.Unknown
         Dim textAlignment As TextAlignmentType = TextAlignmentType.Unknown
         Dim style As System.Web.UI.CssStyleCollection = Global.CSharpUtilities.CssStyleTools.Create()
         Try
@@ -127,7 +126,6 @@ Public Class Utils
         Dim align As TextAlignmentType = TextAlignmentType.Unknown
         Dim hasValue As Boolean = False
         Dim ta As TextAlignmentType = TextAlignmentType.Unknown
-        Dim style As System.Web.UI.CssStyleCollection = CssStyleTools.Create()
         For Each gc As GridCell In cells
             If gc.SpannedBy Is gc Then
                 ta = Utils.GetTextAlignment(gc.Attributes)
@@ -150,7 +148,6 @@ Public Class Utils
     Public Shared Function GetVerticalAlignment(ByVal attrs() As AttributeType) As VerticalAlignmentType
 
         Dim align As VerticalAlignmentType = VerticalAlignmentType.Unknown
-        Dim hasValue As Boolean = False
         Dim style As System.Web.UI.CssStyleCollection = CssStyleTools.Create()
         Try
             style.Value = AttributeType.GetAttributeValue(attrs, "style").ToLower()
@@ -184,7 +181,6 @@ Public Class Utils
         Dim align As VerticalAlignmentType = VerticalAlignmentType.Unknown
         Dim hasValue As Boolean = False
         Dim va As VerticalAlignmentType = VerticalAlignmentType.Unknown
-        Dim style As System.Web.UI.CssStyleCollection = CssStyleTools.Create()
         For Each gc As GridCell In cells
             If gc.SpannedBy Is gc Then
                 va = Utils.GetVerticalAlignment(gc.Attributes)
@@ -206,7 +202,6 @@ Public Class Utils
     Public Shared Function SetTextAlignment(ByRef attrs() As AttributeType, ByVal align As TextAlignmentType) As Boolean
         Dim hasChange As Boolean = False
         Dim styleValue As String = AttributeType.GetAttributeValue(attrs, "style")
-        Dim newStyleValue As String = styleValue
         Dim newAlignment As String
         newAlignment = ""
         Select Case align
@@ -266,7 +261,6 @@ Public Class Utils
     Public Shared Function SetVerticalAlignment(ByRef attrs() As AttributeType, ByVal align As VerticalAlignmentType) As Boolean
         Dim styleValue As String = AttributeType.GetAttributeValue(attrs, "STYLE")
         Dim newAlignment As String
-        Dim newStyleValue As String = styleValue
         newAlignment = ""
         Select Case align
             Case VerticalAlignmentType.Baseline
@@ -433,8 +427,6 @@ Public Class Utils
     ''' because Image.FromStream needs it for the image's lifetime.
     ''' </summary>
     Friend Shared Function LoadImageResource(ByVal imageName As String, ByVal grid As Grid) As System.Drawing.Image
-        Dim img As System.Drawing.Image
-
         Dim form As Form = grid.FindForm()
 
         If form Is Nothing Then
@@ -446,8 +438,7 @@ Public Class Utils
         If IsNothing(stream) Then
             Throw New System.ArgumentException("The specified resource does not exist: " & imageName)
         Else
-            img = System.Drawing.Image.FromStream(stream)
-            Return img
+            Return System.Drawing.Image.FromStream(stream)
         End If
     End Function
 
