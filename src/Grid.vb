@@ -386,10 +386,10 @@ Partial Public Class Grid
         MyBase.OnMouseMove(e)
 
 
-        Dim selectedInfo As HitTestInfo = HitTest(e.X, e.Y)
-        Dim selectedCell As GridCell = GetCell(selectedInfo)
+        Dim pointerInfo As HitTestInfo = HitTest(e.X, e.Y)
+        Dim pointerCell As GridCell = GetCell(pointerInfo)
 
-        Dim selectedIsSelected As Boolean = False
+        Dim pointerCellSelected As Boolean = False
         If IsNothing(_selectStartInfo) Then Exit Sub
         If (e.Button And MouseButtons.Left) = MouseButtons.Left AndAlso Not IsShiftKeyDown() _
          AndAlso (_leftMouseDownLoc.X <> e.Location.X OrElse _leftMouseDownLoc.Y <> e.Location.Y) Then
@@ -406,9 +406,9 @@ Partial Public Class Grid
                 ' a row or column header is selected
                 DoDragDrop(_selectStartInfo, DragDropEffects.Move)
             End If
-        ElseIf Not selectedCell Is Nothing AndAlso selectedCell.Selected Then
+        ElseIf Not pointerCell Is Nothing AndAlso pointerCell.Selected Then
             ' verify that there is a cell selected prior to the mouse move event
-            selectedIsSelected = True
+            pointerCellSelected = True
         End If
 
         ' The edit button is hidden while shift is held or the cell editor dialog is open.
@@ -420,7 +420,7 @@ Partial Public Class Grid
             If CellEditorDialog.IsOpened() Then
                 InitializeEditButton(False, e)
             Else
-                InitializeEditButton(selectedIsSelected, e)
+                InitializeEditButton(pointerCellSelected, e)
             End If
 
         End If

@@ -56,10 +56,8 @@ Partial Public Class Grid
         Me.SuspendLayout()
 
         Dim cell As GridCell = GetUpperLeftSelectedCell()
-        Dim col As Integer
         If Not cell Is Nothing Then
-            col = cell.ColumnIndex
-            InsertColLeft(col, 1)
+            InsertColLeft(cell.ColumnIndex, 1)
         Else
             Dim selectedCols As ArrayList = GetSelectedColumns()
             If selectedCols.Count > 0 Then
@@ -79,10 +77,8 @@ Partial Public Class Grid
         Me.SuspendLayout()
 
         Dim cell As GridCell = GetUpperRightSelectedCell()
-        Dim col As Integer
         If Not cell Is Nothing Then
-            col = cell.ColumnIndex
-            InsertColRight(col + 1, 1)
+            InsertColRight(cell.ColumnIndex + 1, 1)
         Else
             Dim selectedCols As ArrayList = GetSelectedColumns()
             If selectedCols.Count > 0 Then
